@@ -1,0 +1,28 @@
+Public Class FConfigInstrument
+    Public Conf As VP2.CConfig
+
+    Private Sub FSetupEthernet_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
+        txtDeviceName.Text = Conf.InstrumentName
+        ' Str puts a space before non-negative numbers and always writes a period for decimals,
+        ' which Val reads back whatever the locale.
+        txtFZero.Text = Trim(Str(Conf.DefaultFZero))
+        umFZero.Text = VP2.textunit(Conf.ForceUnit)
+        Me.txtRejected2mask.Text = Trim(Str(Conf.Rejecte2mask))
+    End Sub
+
+    Private Sub cmdOK_Click(sender As System.Object, e As System.EventArgs) Handles cmdOK.Click
+        Conf.InstrumentName = Trim(Me.txtDeviceName.Text)
+        Conf.DefaultFZero = CSng(Val(Me.txtFZero.Text))
+        ' CUInt throws on negative values or values above the UInteger range.
+        Conf.Rejecte2mask = CUInt(Val(Me.txtRejected2mask.Text))
+        Me.DialogResult = Windows.Forms.DialogResult.OK
+        Me.Close()
+    End Sub
+
+    Private Sub cmdCancel_Click(sender As System.Object, e As System.EventArgs) Handles cmdCancel.Click
+        Me.DialogResult = Windows.Forms.DialogResult.Cancel
+        Me.Close()
+    End Sub
+
+
+End Class
