@@ -137,7 +137,7 @@ Public Class GenericComm
             Case tipoporta.tipoUSB
                 USB.ReadBytes(Buffer, Count)
             Case tipoporta.tipoETH
-                Dim t0 As Double = Timer
+                Dim t0 As Double = DateAndTime.Timer
                 Dim iPos As Integer = 0
                 While iPos < Count
                     ' Leftover bytes from an earlier datagram are consumed first to keep the
@@ -148,7 +148,7 @@ Public Class GenericComm
                     End If
                     ' Timer counts seconds since midnight, so Timer < t0 means midnight has
                     ' passed. Otherwise ReadTimeout 500 times out 0.5 s after t0.
-                    If IIf(Timer < t0, Timer > _ReadTimeout, Timer > t0 + _ReadTimeout / 1000) Then
+                    If IIf(DateAndTime.Timer < t0, DateAndTime.Timer > _ReadTimeout, DateAndTime.Timer > t0 + _ReadTimeout / 1000) Then
                         Throw New Exception("ReadByte TimeOut exception")
                     End If
                     If Socket1.Available Then
