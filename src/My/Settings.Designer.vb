@@ -88,16 +88,13 @@ Namespace My
             End Set
         End Property
         
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("255.255.255.255")>  _
-        Public Property IndirizzoTibbo() As String
+        Public ReadOnly Property IndirizzoTibbo() As String
             Get
                 Return CType(Me("IndirizzoTibbo"),String)
             End Get
-            Set
-                Me("IndirizzoTibbo") = value
-            End Set
         End Property
     End Class
 End Namespace
