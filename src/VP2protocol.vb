@@ -637,7 +637,7 @@ Public Class VP2protocol
             End While
         Else
             ' This path reads one byte per request, and the first failing byte ends the read.
-            For i As UInt16 = 0 To NumBytes - 1
+            For i As Integer = 0 To NumBytes - 1
                 Try
                     Buffer(i) = ReadRamByte(address + i)
                 Catch ex As Exception
@@ -663,7 +663,7 @@ Public Class VP2protocol
     Protected Function WriteRamBytes(ByVal address As UInt16, ByVal numBytes As UInt16, ByRef buffer As Byte()) As Boolean
         WriteRamBytes = True
         ' A failing byte sets the result to False, but the remaining bytes are still written.
-        For i As UInt16 = 0 To numBytes - 1
+        For i As Integer = 0 To numBytes - 1
             Try
                 WriteRamByte(address + i, buffer(i))
             Catch ex As Exception
