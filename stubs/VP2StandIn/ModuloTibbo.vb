@@ -5,7 +5,6 @@
 ' the next listing, and the IP becomes the data link's address after the reboot ("E"). Only
 ' loopback addresses (127.x.x.x) are taken as IP.
 Imports System.Net
-Imports System.Net.Sockets
 
 Public Class ModuloTibbo
     Public Const PortaProgrammazione As Integer = 65535
@@ -18,36 +17,22 @@ Public Class ModuloTibbo
 
     Private Strumento As Strumento
     Private Dati As Collegamento
-    Private Socket As UdpClient
-    Private Chiuso As Boolean
+    Private Programmazione As Collegamento
     Private Loggato As Boolean
     Private Escluso As Boolean
 
     Public Sub New(ByVal S As Strumento, ByVal Porta As Integer)
         Strumento = S
         PortaDati = Porta
-        Dati = New Collegamento(S, IPAddress.Parse(IP), Porta)
-        Socket = New UdpClient(New IPEndPoint(IPAddress.Loopback, PortaProgrammazione))
-        Dim T As New Threading.Thread(
-            Sub()
-                Do
-                    Try
-                        Dim Da As IPEndPoint = Nothing
-                        Dim Risposta As String = Rispondi(Text.Encoding.ASCII.GetString(Socket.Receive(Da)))
-                        If Risposta IsNot Nothing Then Socket.Send(Text.Encoding.ASCII.GetBytes(Risposta), Risposta.Length, Da)
-                    Catch ex As Exception When Not Chiuso
-                    Catch ex As Exception
-                        Exit Do
-                    End Try
-                Loop
-            End Sub)
-        T.IsBackground = True
-        T.Start()
+        Dati = New Collegamento(AddressOf S.Ricevi, IPAddress.Parse(IP), Porta)
+        Programmazione = New Collegamento(Function(Comando)
+                                              Dim Risposta As String = Rispondi(Text.Encoding.ASCII.GetString(Comando))
+                                              Return If(Risposta Is Nothing, Nothing, Text.Encoding.ASCII.GetBytes(Risposta))
+                                          End Function, IPAddress.Loopback, PortaProgrammazione)
     End Sub
 
     Public Sub Close()
-        Chiuso = True
-        Socket.Close()
+        Programmazione.Close()
         Dati.Close()
     End Sub
 
@@ -92,7 +77,7 @@ Public Class ModuloTibbo
                     Case "E"
                         Loggato = False
                         Dati.Close()
-                        Dati = New Collegamento(Strumento, IPAddress.Parse(IP), PortaDati)
+                        Dati = New Collegamento(AddressOf Strumento.Ricevi, IPAddress.Parse(IP), PortaDati)
                         Strumento.Log.WriteLine("Tibbo: rebooted, data link on " & IP & ":" & PortaDati)
                         Return "A"
                 End Select

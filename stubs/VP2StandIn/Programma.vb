@@ -18,7 +18,7 @@ Module Programma
             End Select
         Next
         Dim Modulo As New ModuloTibbo(S, PortaDati)
-        Dim USB As New Collegamento(S, IPAddress.Loopback, PortaUSB)
+        Dim USB As New Collegamento(AddressOf S.Ricevi, IPAddress.Loopback, PortaUSB)
         Console.WriteLine("VP2 stand-in: Tibbo module " & Modulo.MAC & " on 127.0.0.1:" & ModuloTibbo.PortaProgrammazione &
                           ", data link 127.0.0.1:" & PortaDati & ", USB link 127.0.0.1:" & PortaUSB &
                           If(S.Bootloader, ", in bootloader mode", ""))

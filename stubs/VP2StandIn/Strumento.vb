@@ -279,22 +279,22 @@ Public Class Strumento
 End Class
 
 ''' <summary>
-''' A UDP socket on loopback feeding the instrument: each datagram goes to it and its answer goes
-''' back to the sender.
+''' A UDP socket on loopback: each datagram goes to Risposta, and what it returns goes back to the
+''' sender.
 ''' </summary>
 Public Class Collegamento
     Private Socket As UdpClient
     Private Chiuso As Boolean
 
-    Public Sub New(ByVal S As Strumento, ByVal Indirizzo As IPAddress, ByVal Porta As Integer)
+    Public Sub New(ByVal Risposta As Func(Of Byte(), Byte()), ByVal Indirizzo As IPAddress, ByVal Porta As Integer)
         Socket = New UdpClient(New IPEndPoint(Indirizzo, Porta))
         Dim T As New Threading.Thread(
             Sub()
                 Do
                     Try
                         Dim Da As IPEndPoint = Nothing
-                        Dim Risposta() As Byte = S.Ricevi(Socket.Receive(Da))
-                        If Risposta.Length > 0 Then Socket.Send(Risposta, Risposta.Length, Da)
+                        Dim Dati() As Byte = Risposta(Socket.Receive(Da))
+                        If Dati IsNot Nothing AndAlso Dati.Length > 0 Then Socket.Send(Dati, Dati.Length, Da)
                     Catch ex As Exception When Not Chiuso
                     Catch ex As Exception
                         Exit Do

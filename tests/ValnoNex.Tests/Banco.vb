@@ -23,7 +23,7 @@ Public Class Banco
         S.Log = IO.TextWriter.Synchronized(Testo)
         S.Bootloader = Bootloader
         Modulo = New ModuloTibbo(S, PortaDati)
-        USB = New Collegamento(S, IPAddress.Loopback, PortaUSB)
+        USB = New Collegamento(AddressOf S.Ricevi, IPAddress.Loopback, PortaUSB)
         Interfacce("MR500001", "FTA1B2C3")
     End Sub
 

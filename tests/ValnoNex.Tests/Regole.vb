@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Net.Sockets
 Imports ValnoNex
 
 ''' <summary>
@@ -12,26 +11,15 @@ Public Class Regole
     ''' </summary>
     Private Class Finto
         Implements IDisposable
-        Private Socket As New UdpClient(New IPEndPoint(IPAddress.Loopback, 50300))
+        Private Socket As Collegamento
         Public Frame As Integer
 
         Public Sub New(ByVal Risposta As Func(Of Byte(), Byte()))
-            Dim T As New Threading.Thread(Sub()
-                                              Try
-                                                  Do
-                                                      Dim Da As IPEndPoint = Nothing
-                                                      Dim Dati() As Byte = Socket.Receive(Da)
-                                                      If Dati(0) <> 0 Then
-                                                          Frame += 1
-                                                          Dati = Risposta(Dati)
-                                                      End If
-                                                      Socket.Send(Dati, Dati.Length, Da)
-                                                  Loop
-                                              Catch ex As Exception
-                                              End Try
-                                          End Sub)
-            T.IsBackground = True
-            T.Start()
+            Socket = New Collegamento(Function(D)
+                                          If D(0) = 0 Then Return D
+                                          Frame += 1
+                                          Return Risposta(D)
+                                      End Function, IPAddress.Loopback, 50300)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
