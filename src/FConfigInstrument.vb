@@ -11,10 +11,16 @@ Public Class FConfigInstrument
     End Sub
 
     Private Sub cmdOK_Click(sender As System.Object, e As System.EventArgs) Handles cmdOK.Click
+        ' A mask outside the UInteger range is refused before anything changes, and the dialog
+        ' stays open.
+        Dim Mask As Double = Val(Me.txtRejected2mask.Text)
+        If Mask < 0 Or Mask > UInteger.MaxValue Then
+            MsgBox("Invalid value", MsgBoxStyle.Exclamation)
+            Return
+        End If
         Conf.InstrumentName = Trim(Me.txtDeviceName.Text)
         Conf.DefaultFZero = CSng(Val(Me.txtFZero.Text))
-        ' CUInt throws on negative values or values above the UInteger range.
-        Conf.Rejecte2mask = CUInt(Val(Me.txtRejected2mask.Text))
+        Conf.Rejecte2mask = CUInt(Mask)
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub

@@ -45,7 +45,8 @@ Public Class FFormatUSB
                 RichTextBox1.LoadFile(FileServer)
                 TextBox1.Text = uSNServer + 1
             Else
-                RichTextBox1.LoadFile(FileLocale)
+                ' On first use the local file does not exist yet; SalvaFile creates it.
+                If IO.File.Exists(FileLocale) Then RichTextBox1.LoadFile(FileLocale)
                 TextBox1.Text = uSNLocale + 1
             End If
 

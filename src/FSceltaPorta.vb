@@ -329,6 +329,6 @@ Public Class FSceltaPorta
 #End Region
 
     Private Sub FSceltaPorta_Shown(sender As Object, e As System.EventArgs) Handles Me.Shown
-        cmdOK.Enabled = True
+        cmdOK.Enabled = Trim(txtPort.Text) <> ""
     End Sub
 End Class

@@ -133,7 +133,12 @@ Public Class GenericComm
     Public Sub ReadBytes(ByVal Buffer() As Byte, ByVal Count As Integer)
         Select Case TipoComm
             Case tipoporta.tipoRS
-                Comm1.Read(Buffer, 0, Count)
+                ' Read returns what has arrived so far and throws on timeout, so it is called
+                ' until Count bytes are in.
+                Dim Letti As Integer = 0
+                While Letti < Count
+                    Letti += Comm1.Read(Buffer, Letti, Count - Letti)
+                End While
             Case tipoporta.tipoUSB
                 USB.ReadBytes(Buffer, Count)
             Case tipoporta.tipoETH
@@ -147,8 +152,8 @@ Public Class GenericComm
                         iPos += 1
                     End If
                     ' Timer counts seconds since midnight, so Timer < t0 means midnight has
-                    ' passed. Otherwise ReadTimeout 500 times out 0.5 s after t0.
-                    If IIf(DateAndTime.Timer < t0, DateAndTime.Timer > _ReadTimeout, DateAndTime.Timer > t0 + _ReadTimeout / 1000) Then
+                    ' passed. ReadTimeout 500 times out 0.5 s after t0, or after midnight.
+                    If IIf(DateAndTime.Timer < t0, DateAndTime.Timer > _ReadTimeout / 1000, DateAndTime.Timer > t0 + _ReadTimeout / 1000) Then
                         Throw New Exception("ReadByte TimeOut exception")
                     End If
                     If Socket1.Available Then

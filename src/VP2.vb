@@ -431,9 +431,9 @@ Public Class VP2
         ' remainder.
         While result
             If NumToWrite > FlashWriteSize Then
-                result = WriteFlashBuffer(i, FlashWriteSize, Buffer, Address - i, FlashWriteSize)
+                result = WriteFlashBuffer(i, FlashWriteSize, Buffer, i - Address, FlashWriteSize)
             Else
-                result = WriteFlashBuffer(i, NumToWrite, Buffer, Address - i, FlashWriteSize)
+                result = WriteFlashBuffer(i, NumToWrite, Buffer, i - Address, FlashWriteSize)
             End If
             If NumToWrite <= FlashWriteSize Then Exit While
             i = i + FlashWriteSize
@@ -456,8 +456,8 @@ Public Class VP2
         If Not ReadFlashBytes1(setup.AddressName, 16, Buffer) Then Throw New Exception("ReadName error")
 
         ' The name is stored with a length prefix: byte 0 holds the count, and the characters
-        ' follow.
-        For i As Byte = 1 To Buffer(0)
+        ' follow. A count above 15, as in erased flash, reads the 15 characters there are.
+        For i As Byte = 1 To Math.Min(Buffer(0), 15)
             Result = Result & Chr(Buffer(i))
         Next
         Return Result

@@ -564,8 +564,9 @@ Public Class VP2protocol
         Dim t As Byte
         ReadFlashBytes1 = (address > &H1000)
         If ReadFlashBytes1 Then
+            ' The first failing byte makes the whole read fail.
             For i As UInt16 = 0 To NumBytes - 1
-                ReadFlashBytes1 = ReadFlashByte(address + i, t)
+                If ReadFlashBytes1 Then ReadFlashBytes1 = ReadFlashByte(address + i, t)
                 Buffer(i) = t Xor &HB3
             Next
         End If
@@ -624,8 +625,7 @@ Public Class VP2protocol
                 buffTX(1) = cmd07
                 buffTX(2) = Buffer1(0)
                 buffTX(3) = Buffer1(1)
-                buffTX(4) = NumBytes - j
-                If buffTX(4) > 27 Then buffTX(4) = 27
+                buffTX(4) = Math.Min(NumBytes - j, 27)
                 ReadRamBytes = Invia()
                 ' A reply whose length differs from the requested count ends the read with False.
                 If buffRX(0) <> buffTX(4) Then ReadRamBytes = False

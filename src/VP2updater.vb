@@ -285,6 +285,7 @@ Public Class VP2updater
         Dim Scrivere As Boolean
         Dim ByteDaScrivere As Byte
         Dim IndirizzoRiga As Integer
+        Dim UltimaRigaScritta As Integer
         Dim Eliminare1, Eliminare2 As ULong
         Dim Eliminare3, Eliminare4 As ULong
         Dim Saltato As Boolean = False
@@ -321,7 +322,8 @@ Public Class VP2updater
 
             If Ok = False Then MsgBox("The update file was not created for this instrument." & vbCrLf & "The code of the instrument is " & (Versione And &H7F), MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
         Else
-            If Ok = False Then MsgBox("Communication error", MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
+            Ok = False
+            MsgBox("Communication error", MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
         End If
 
         If Ok Then
@@ -336,13 +338,13 @@ Public Class VP2updater
         Do While (True)
             If Ok = False Then Exit Do
 
-            ' At the end of the file a partly filled page is padded with &HFF at the following
-            ' addresses until the index wraps to 0. Padding runs only while Scrivere keeps the
-            ' value from the last line read.
+            ' At the end of the file a partly filled page is padded with &HFF at the addresses
+            ' that follow the last line written, until the index wraps to 0.
             If EOF(1) Then
                 ' The loop ends at end of file only once the page index is back at 0.
                 If IndiceStrutturaPagina = 0 Then Exit Do
-                IndirizzoRiga = IndirizzoRiga + 2
+                IndirizzoRiga = UltimaRigaScritta + 2
+                Scrivere = True
                 PosizioneSeparatore1 = -1
             Else
                 Linea = LineInput(1)
@@ -395,6 +397,7 @@ Public Class VP2updater
             End If
 
             If Scrivere Then
+                UltimaRigaScritta = IndirizzoRiga
                 ' IndiceStrutturaPagina counts lines of two bytes, so a 64-byte block is 32 lines
                 ' and the mask is 31. These masks work only while the sizes are powers of two.
                 If (IndiceStrutturaPagina And (DimensioneCheck / 2 - 1)) = 0 Then
@@ -556,6 +559,8 @@ Public Class VP2updater
                                         ' without it, the last code is returned and nothing is
                                         ' written.
                                         If (Versione And &H80) Then Exit For
+                                    Else
+                                        Tmp.ClosePort()
                                     End If
                                 End If
 
@@ -602,7 +607,8 @@ Public Class VP2updater
 
             Do While (True)
                 i = StartBootloader(Porta)
-                ' Only &HFF offers a retry. A 0, or a code without &H80, ends without writing.
+                ' Only &HFF offers a retry. A 0, or a code without &H80, ends without writing and
+                ' returns False.
                 Ok = i <> &HFF
                 If Ok Then
 
@@ -632,6 +638,8 @@ Public Class VP2updater
                         End If
 
                         RaiseEvent EndTransfer(Ok)
+                    Else
+                        Ok = False
                     End If
                     ChiudiComunicazione()
 

@@ -37,6 +37,13 @@ Public Class Lavori
             Dim Letti() As String = Nothing
             Using R As New Risponditore(Banco.Su(Of FConfigInstrument)(Function(F)
                                                                              Letti = {F.txtDeviceName.Text, F.txtFZero.Text, F.umFZero.Text, F.txtRejected2mask.Text}
+                                                                             ' A negative mask is refused and the dialog stays open.
+                                                                             F.txtRejected2mask.Text = "-1"
+                                                                             F.BeginInvoke(New Action(AddressOf F.cmdOK.PerformClick))
+                                                                             Return True
+                                                                         End Function),
+                                        Banco.Su(Of FConfigInstrument)(Function(F)
+                                                                             If Application.OpenForms.Cast(Of Form).Any(Function(x) x.GetType().Name = "MessageBoxForm") Then Return False
                                                                              F.txtDeviceName.Text = "Press 7"
                                                                              F.txtFZero.Text = "240"
                                                                              F.txtRejected2mask.Text = "255"
@@ -44,7 +51,7 @@ Public Class Lavori
                                                                              Return True
                                                                          End Function))
                 M.cmdConfigurazione.PerformClick()
-                Assert.Empty(R.Messaggi)
+                Assert.Equal({"Invalid value"}, R.Messaggi)
             End Using
             Assert.Equal({"VP2 DEMO", "150", "daN", "15"}, Letti)
             Dim V As New VP2

@@ -50,6 +50,11 @@ Public Class Regole
         Dim P As VP2protocol = Protocollo(Function(D) D.Concat({3, 34, 219, 1}).ToArray(), Frame)
         Assert.Equal({34, 219}, {P.Estensioni, P.Protocollo})
         Assert.Null(Protocollo(Function(D) D.Concat({3, 34, 219, 0}).ToArray(), Frame))
+        ' One name byte answered with two data bytes fails the name read, though the last byte is read.
+        Dim S As New Strumento With {.Log = IO.TextWriter.Null}
+        Using F As New Finto(Function(D) If(D(1) = 13 AndAlso D(2) = 1 AndAlso D(3) = &H50, D.Concat({3, 0, 0, 3}).ToArray(), S.Ricevi(D)))
+            Assert.Null(Leggi("IP:127.0.0.1:50300"))
+        End Using
     End Sub
 
     Private Shared Function Leggi(ByVal Porta As String) As VP2.CConfig
@@ -59,9 +64,23 @@ Public Class Regole
         V.ClosePort()
     End Function
 
+    Private Class Lettore
+        Inherits VP2protocol
+        Public Function Leggi(ByVal Indirizzo As UInt16, ByVal Quanti As UInt16) As Byte()
+            Dim Letti(Quanti - 1) As Byte
+            Return If(ReadRamBytes(Indirizzo, Quanti, Letti), Letti, Nothing)
+        End Function
+    End Class
+
     <Fact>
     Public Sub VP2_StrutturaDiMemoriaELivelli()
         Using B As New Banco
+            ' A block read of more than 255 bytes goes in requests of 27.
+            B.S.RAM(999) = 42
+            Dim L As New Lettore
+            Assert.True(L.Connect(Banco.PortaUsbStrumento))
+            Assert.Equal(B.S.RAM.Skip(700).Take(300), L.Leggi(700, 300))
+            L.ClosePort()
             B.S.StrutturaMemoria = {20, 8, 2, 0, 40, 100, 27, 190, 16, 50, 10, 8}
             Assert.Null(Leggi(Banco.PortaUsbStrumento))
             ' Eight bytes: no extended setup, which reads and writes as empty.
@@ -96,11 +115,14 @@ Public Class Regole
         Using B As New Banco
             B.S.RAM(992) = &HFF
             B.S.ScriviContatore(&H123456)
+            ' A length byte above 15 reads the 15 characters the area holds.
+            B.S.ScriviNome(20480, "Seventeen letters")
             Dim V As New VP2
             Dim Totale As UInteger
             Assert.True(V.Connect(Banco.PortaUsbStrumento) AndAlso V.ReadCounter(Totale))
             Assert.Equal(&H123456UI, Totale)
             Dim C As VP2.CConfig = V.GetConfiguration()
+            Assert.Equal("Seventeen lette", C.InstrumentName)
             C.InstrumentName = "  A much longer instrument name "
             Assert.False(V.WriteConfiguration(C))
             Assert.DoesNotContain("RAM", B.Log)
@@ -130,7 +152,7 @@ Public Class Regole
                                                                                            F.cmdCancel.PerformClick()
                                                                                            Return True
                                                                                        End Function))
-                M.AggiornaFirmware(Banco.Firmware("VP2.txt"))
+                Assert.False(M.AggiornaFirmware(Banco.Firmware("VP2.txt")))
                 Assert.True(R.Finito)
             End Using
             Assert.DoesNotContain("bootloader mode", B.Log)
@@ -139,6 +161,13 @@ Public Class Regole
             Using R As New Risponditore()
                 Assert.False(M.AggiornaFirmware(Altro))
                 Assert.Contains("The update file was not created for this instrument." & vbCrLf & "The code of the instrument is 19", R.Messaggi)
+            End Using
+            ' The instrument stops answering once the transfer starts.
+            Dim U As New VP2updater
+            AddHandler U.StartTransfer, Sub(Dimensione) B.Dispose()
+            Using R As New Risponditore()
+                Assert.False(U.ScriviFirmware(Banco.PortaUsbStrumento, Banco.Firmware("VP2.txt")))
+                Assert.Equal({"Communication error", "Failled"}, R.Messaggi)
             End Using
             Assert.DoesNotContain("written", B.Log)
             Assert.DoesNotContain("erased", B.Log)
@@ -167,6 +196,13 @@ Public Class Regole
             End Using
             Assert.True(B.S.Bootloader)
             Assert.True(M.cmdFirmware.Enabled)
+            ' The boot page only partly in the file, a line above it last: the page is padded.
+            Dim Parziale As String = IO.Path.GetTempFileName()
+            IO.File.WriteAllLines(Parziale, {"21", "2048:10:20", "2050:10:20", "4096:10:20"})
+            Using R As New Risponditore()
+                Assert.True(M.AggiornaFirmware(Parziale))
+            End Using
+            Assert.Equal({10, 20, 10, 20, &HFF, 10}, {B.S.Flash(2048), B.S.Flash(2049), B.S.Flash(2050), B.S.Flash(2051), B.S.Flash(2052), B.S.Flash(4096)})
         End Using
     End Sub
 
@@ -219,14 +255,17 @@ Public Class Regole
             Assert.Equal(DialogResult.Cancel, F.DialogResult)
             Assert.StartsWith("Il file vuoto.ini non contiene le voci", CStr(F.Tag))
             IO.File.WriteAllText("sn.ini", "FileLocaleSN = locale.rtf" & vbCrLf & "FileServerSN = server.rtf" & vbCrLf)
-            Registro(Cartella, "locale.rtf", "7")
-            ' A missing server register counts as 0.
             Dim Proposto As String = ""
             Dim Leggi = Banco.Su(Of FFormatUSB)(Function(X)
                                                     Proposto = X.TextBox1.Text & " " & X.RichTextBox1.Text.Contains("MR500009")
                                                     X.Button1.PerformClick()
                                                     Return True
                                                 End Function)
+            ' First use: neither register exists yet.
+            Formatta("sn.ini", Leggi)
+            Assert.Equal("1 False", Proposto)
+            ' A server register without entries counts as 0.
+            Registro(Cartella, "locale.rtf", "7")
             Formatta("sn.ini", Leggi)
             Assert.Equal("8 False", Proposto)
             ' The higher register wins and is the one shown.
