@@ -7,7 +7,7 @@ Public Class FConfigInstrument
         ' which Val reads back whatever the locale.
         txtFZero.Text = Trim(Str(Conf.DefaultFZero))
         umFZero.Text = VP2.textunit(Conf.ForceUnit)
-        Me.txtRejected2mask.Text = Trim(Str(Conf.Rejecte2mask))
+        Me.txtRejected2mask.Text = Trim(Str(Conf.Rejected2mask))
     End Sub
 
     Private Sub cmdOK_Click(sender As System.Object, e As System.EventArgs) Handles cmdOK.Click
@@ -20,7 +20,7 @@ Public Class FConfigInstrument
         End If
         Conf.InstrumentName = Trim(Me.txtDeviceName.Text)
         Conf.DefaultFZero = CSng(Val(Me.txtFZero.Text))
-        Conf.Rejecte2mask = CUInt(Mask)
+        Conf.Rejected2mask = CUInt(Mask)
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub

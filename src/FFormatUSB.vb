@@ -2,7 +2,7 @@ Public Class FFormatUSB
 
     'Dichiarazione delle proprietà della finestra di dailogo
     Public NomeStrumento As String = ""
-    Public SeriaNumeber As String = ""
+    Public SerialNumber As String = ""
     Public IDStrumento As Integer = 0
     Public FileConfig As String = ""
 
@@ -168,11 +168,11 @@ Public Class FFormatUSB
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Dim CSQVisual_NRS As Integer = Val(TextBox1.Text)
-        SeriaNumeber = "MR" & IDStrumento & Format(CSQVisual_NRS, "00000")
+        SerialNumber = "MR" & IDStrumento & Format(CSQVisual_NRS, "00000")
         NomeStrumento = TextBox2.Text
         ' Pads the name to 20 columns; Math.Max keeps the count from going negative for longer
         ' names.
-        RichTextBox1.AppendText(SeriaNumeber & "  " & NomeStrumento & Space(Math.Max(0, 20 - Len(NomeStrumento))) & Format(Now, "dd/MM/yyyy") & "  " & TextBox3.Text & vbCrLf)
+        RichTextBox1.AppendText(SerialNumber & "  " & NomeStrumento & Space(Math.Max(0, 20 - Len(NomeStrumento))) & Format(Now, "dd/MM/yyyy") & "  " & TextBox3.Text & vbCrLf)
         If SalvaFile() Then
             DialogResult = Windows.Forms.DialogResult.Yes
             Me.Close()

@@ -138,7 +138,7 @@ Public Class FMain
             U.IDStrumento = 5
             U.FileConfig = FileConfigSN
             If U.ShowDialog() = DialogResult.Yes Then
-                If Not New UsbPort().WriteSerialNumber(Mid(F.Porta, 5), U.SeriaNumeber) Then
+                If Not New UsbPort().WriteSerialNumber(Mid(F.Porta, 5), U.SerialNumber) Then
                     MsgBox("The serial number was not written to the EEPROM", MsgBoxStyle.Exclamation)
                 End If
             End If

@@ -83,7 +83,7 @@ Public Class VP2
         b(1) = imgConfiguration(25)
         b(2) = imgConfiguration(26)
         b(3) = imgConfiguration(27)
-        _prova.Rejecte2mask = System.BitConverter.ToUInt32(imgConfiguration, 24)
+        _prova.Rejected2mask = System.BitConverter.ToUInt32(imgConfiguration, 24)
 
         Return _prova
     End Function
@@ -106,7 +106,7 @@ Public Class VP2
             Dim b As Byte()
             ' This uses the same BitConverter byte order that GetConfiguration reads bytes 24..27
             ' with, so the mask comes back unchanged.
-            b = BitConverter.GetBytes(Config.Rejecte2mask)
+            b = BitConverter.GetBytes(Config.Rejected2mask)
             imgConfiguration(24) = b(0)
             imgConfiguration(25) = b(1)
             imgConfiguration(26) = b(2)
@@ -323,7 +323,7 @@ Public Class VP2
 
         Public InstrumentName As String = "UNKNOW"
         Public DefaultFZero As Single
-        Public Rejecte2mask As UInt32
+        Public Rejected2mask As UInt32
 
         Public Sub New(DeviceInfo As VP2)
 

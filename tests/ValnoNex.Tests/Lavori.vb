@@ -60,7 +60,7 @@ Public Class Lavori
             V.ClosePort()
             Assert.Equal("Press 7", C.InstrumentName)
             Assert.Equal(240.0F, C.DefaultFZero)
-            Assert.Equal(255UI, C.Rejecte2mask)
+            Assert.Equal(255UI, C.Rejected2mask)
         End Using
     End Sub
 

@@ -96,7 +96,7 @@ Public Class Regole
             B.S.Flash(18561) = 0
             B.S.RAM(64 + 24) = 7
             Dim C As VP2.CConfig = Leggi(Banco.PortaUsbStrumento)
-            Assert.Equal({"OLD NAME", "77", "7"}, {C.InstrumentName, CStr(C.DefaultFZero), CStr(C.Rejecte2mask)})
+            Assert.Equal({"OLD NAME", "77", "7"}, {C.InstrumentName, CStr(C.DefaultFZero), CStr(C.Rejected2mask)})
             Dim Totale As UInteger
             Assert.True(V.Connect(Banco.PortaUsbStrumento) AndAlso V.WriteCounter(5) AndAlso V.ReadCounter(Totale))
             V.ClosePort()
@@ -106,7 +106,7 @@ Public Class Regole
             B.S.Estensioni = 34
             B.S.Protocollo = 35
             B.S.RAM(48 + 24) = 9
-            Assert.Equal(9UI, Leggi(Banco.PortaUsbStrumento).Rejecte2mask)
+            Assert.Equal(9UI, Leggi(Banco.PortaUsbStrumento).Rejected2mask)
         End Using
     End Sub
 
@@ -277,7 +277,7 @@ Public Class Regole
                                                                Return True
                                                            End Function))
             Assert.Equal(DialogResult.Yes, F.DialogResult)
-            Assert.Equal("MR500010", F.SeriaNumeber)
+            Assert.Equal("MR500010", F.SerialNumber)
             Dim Riga As String = "MR500010  ElleVio" & Space(13) & Format(Now, "dd/MM/yyyy") & "  Magazzino"
             Assert.Contains(Riga, IO.File.ReadAllText("locale.rtf"))
             Assert.Contains(Riga, IO.File.ReadAllText("server.rtf"))
