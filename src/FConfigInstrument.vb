@@ -1,7 +1,7 @@
 Public Class FConfigInstrument
     Public Conf As VP2.CConfig
 
-    Private Sub FSetupEthernet_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
+    Private Sub FConfigInstrument_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
         txtDeviceName.Text = Conf.InstrumentName
         ' Str puts a space before non-negative numbers and always writes a period for decimals,
         ' which Val reads back whatever the locale.

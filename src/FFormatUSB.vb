@@ -15,7 +15,7 @@ Public Class FFormatUSB
     Private FileServer As String = TrovaNomeFile(FileConfig, "FileServerSN")
     Private FileNuovoSuServer As Boolean
 
-    Private Sub USBformat_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub FFormatUSB_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim uSNLocale As Integer
         Dim uSNServer As Integer
         Dim EsisteConfig As Boolean = True
