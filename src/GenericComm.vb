@@ -101,7 +101,7 @@ Public Class GenericComm
     End Property
 
     Public Function ReadByte() As Byte
-        Dim obj As Date
+        Dim Scadenza As Date
         Select Case TipoComm
             Case tipoporta.tipoRS
                 Return Comm1.ReadByte
@@ -110,12 +110,12 @@ Public Class GenericComm
             Case tipoporta.tipoETH
                 ' UDP single-byte reads wait ten times the timeout: ReadTimeout 500 gives 5000
                 ' ms.
-                obj = Now.AddMilliseconds(_ReadTimeout * 10)
+                Scadenza = Now.AddMilliseconds(_ReadTimeout * 10)
                 While True
                     If BufferTemp.Count <> 0 Then
                         Return BufferTemp.Dequeue
                     Else
-                        If Now > obj Then Throw New Exception("ReadByte TimeOut exception")
+                        If Now > Scadenza Then Throw New Exception("ReadByte TimeOut exception")
                     End If
                     ' Receive blocks, so it is called only when a datagram is already waiting.
                     If Socket1.Available Then
@@ -211,15 +211,15 @@ Public Class GenericComm
             Case tipoporta.tipoUSB
                 USB.DiscardInBuffer()
             Case tipoporta.tipoETH
-                Dim obj As Date = Now.AddMilliseconds(_ReadTimeout)
+                Dim Scadenza As Date = Now.AddMilliseconds(_ReadTimeout)
                 While True
                     If Socket1.Available Then
                         Dim buff() As Byte = Socket1.Receive(EP)
                         ' Each datagram restarts the window, so the drain ends only after
                         ' ReadTimeout ms pass with nothing arriving.
-                        obj = Now.AddMilliseconds(_ReadTimeout)
+                        Scadenza = Now.AddMilliseconds(_ReadTimeout)
                     End If
-                    If Now > obj Then Exit While
+                    If Now > Scadenza Then Exit While
                 End While
                 ' Also drops bytes left over from earlier reads.
                 BufferTemp.Clear()

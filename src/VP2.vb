@@ -67,7 +67,7 @@ Public Class VP2
     End Function
 
     Public Function GetConfiguration() As CConfig
-        Dim _prova As New CConfig(Me)
+        Dim Config As New CConfig(Me)
 
         ' If the device flagged a settings change since the last read, the images are read again
         ' before CConfig is built.
@@ -75,17 +75,17 @@ Public Class VP2
             If Not ReadConfiguration() Then Throw New Exception("GetConfiguration error")
         End If
 
-        _prova.InstrumentName = deviceName
-        _prova.DefaultFZero = ConvByteForza(imgDefaultJob(0), imgDefaultJob(1))
+        Config.InstrumentName = deviceName
+        Config.DefaultFZero = ConvByteForza(imgDefaultJob(0), imgDefaultJob(1))
         ' uso System.BitConverter 
         Dim b As Byte() = New Byte(3) {}
         b(0) = imgConfiguration(24)
         b(1) = imgConfiguration(25)
         b(2) = imgConfiguration(26)
         b(3) = imgConfiguration(27)
-        _prova.Rejected2mask = System.BitConverter.ToUInt32(imgConfiguration, 24)
+        Config.Rejected2mask = System.BitConverter.ToUInt32(imgConfiguration, 24)
 
-        Return _prova
+        Return Config
     End Function
 
     Public Function WriteConfiguration(Config As CConfig) As Boolean

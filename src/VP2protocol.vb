@@ -242,10 +242,10 @@ Public Class VP2protocol
         buffRX(0) = 0
         PreparaMessaggio()
         On Error Resume Next
-        Dim ss As Boolean = Comm1.IsOpen
+        Dim PortaAperta As Boolean = Comm1.IsOpen
         On Error GoTo 0
 
-        If ss Then
+        If PortaAperta Then
             For ctry As Integer = 1 To 4
                 Invia = TxBytes(buffTX, buffTX(0) + 1)
                 If Invia Then

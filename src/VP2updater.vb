@@ -592,7 +592,7 @@ Public Class VP2updater
 
     Public Function ScriviFirmware(ByVal Porta As String, ByVal NomeFile As String, Optional ByVal TieniSetup As Boolean = False) As Boolean 'scrive file testo
         Dim Lunghezza As Integer
-        Dim i As Short
+        Dim Codice As Short
         Dim Ok As Boolean
         Dim Dim1(0) As Byte
 
@@ -606,16 +606,16 @@ Public Class VP2updater
 
 
             Do While (True)
-                i = StartBootloader(Porta)
+                Codice = StartBootloader(Porta)
                 ' Only &HFF offers a retry. A 0, or a code without &H80, ends without writing and
                 ' returns False.
-                Ok = i <> &HFF
+                Ok = Codice <> &HFF
                 If Ok Then
 
-                    If (i And &H80) Then
+                    If (Codice And &H80) Then
                         RaiseEvent StartTransfer(Lunghezza / 100)
 
-                        If i And &H80 Then
+                        If Codice And &H80 Then
                             Ok = True
                             Esegui = True
                             ByteTrasferiti = 0
@@ -631,7 +631,7 @@ Public Class VP2updater
                                 MsgBox("Failled", MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
                             End If
                         Else
-                            If i > 0 Then
+                            If Codice > 0 Then
                                 RaiseEvent Errore(5)
                                 MsgBox("Communication error", MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
                             End If
@@ -644,7 +644,7 @@ Public Class VP2updater
                     ChiudiComunicazione()
 
                     If Ok Then
-                        If (i And &H80) Then
+                        If (Codice And &H80) Then
                             MsgBox("Update succesful", MsgBoxStyle.Information, My.Application.Info.AssemblyName)
                         End If
                     End If
@@ -665,7 +665,7 @@ Public Class VP2updater
 
     Public Function ScriviFirmwareSD(ByVal Porta As String, ByVal NomeFile As String, Optional ByVal TieniSetup As Boolean = False) As Boolean 'scrive file testo
         Dim Lunghezza As Integer
-        Dim i As Short
+        Dim Codice As Short
         Dim Ok As Boolean
         Dim Connesso As Boolean = True
         Dim Dim1(0) As Byte
@@ -688,13 +688,13 @@ Public Class VP2updater
             Do While (True)
                 Connesso = ApriComunicazione(Porta)
                 If Connesso = True Then
-                    i = GetVersione()
-                    Connesso = i > 0
+                    Codice = GetVersione()
+                    Connesso = Codice > 0
                 End If
 
                 ' Only a code with &H80 set lets the SD update go on. Otherwise the user is asked
                 ' to restart the instrument and the loop tries again.
-                If (Connesso And (i And &H80)) Then Exit Do
+                If (Connesso And (Codice And &H80)) Then Exit Do
 
                 ChiudiComunicazione()
                 If Not Connesso Then Exit Do
@@ -710,7 +710,7 @@ Public Class VP2updater
 
         If Ok And Connesso Then
             ' At least one of bits &H10, &H20 or &H40 must be set.
-            If (i And (&H10 Or &H20 Or &H40)) = 0 Then
+            If (Codice And (&H10 Or &H20 Or &H40)) = 0 Then
                 MsgBox("The connected instrument does not support SD firmware update.", MsgBoxStyle.Exclamation, My.Application.Info.AssemblyName)
                 Ok = False
             End If
