@@ -50,8 +50,6 @@ Public Class FFormatUSB
                 TextBox1.Text = uSNLocale + 1
             End If
 
-            Dim global_str As String = "CSQ-Visual"
-
             If IDStrumento = 3 Then
                 NomeStrumento = "CSQ-Visual"
             ElseIf IDStrumento = 5 Then

@@ -214,7 +214,7 @@ Public Class GenericComm
                 Dim Scadenza As Date = Now.AddMilliseconds(_ReadTimeout)
                 While True
                     If Socket1.Available Then
-                        Dim buff() As Byte = Socket1.Receive(EP)
+                        Socket1.Receive(EP)
                         ' Each datagram restarts the window, so the drain ends only after
                         ' ReadTimeout ms pass with nothing arriving.
                         Scadenza = Now.AddMilliseconds(_ReadTimeout)

@@ -42,7 +42,6 @@ Public Class VP2
         ' Reset the new-configuration flag, read everything, then check the flag again. If the
         ' device changed its settings during the read, the loop reads again, so the images always
         ' come from one settings state. Any failure leaves the loop with False.
-        Dim Buffer(0) As Byte
         Dim Result As Boolean
 
         Do
@@ -78,11 +77,6 @@ Public Class VP2
         Config.InstrumentName = deviceName
         Config.DefaultFZero = ConvByteForza(imgDefaultJob(0), imgDefaultJob(1))
         ' uso System.BitConverter 
-        Dim b As Byte() = New Byte(3) {}
-        b(0) = imgConfiguration(24)
-        b(1) = imgConfiguration(25)
-        b(2) = imgConfiguration(26)
-        b(3) = imgConfiguration(27)
         Config.Rejected2mask = System.BitConverter.ToUInt32(imgConfiguration, 24)
 
         Return Config
@@ -481,7 +475,7 @@ Public Class VP2
 
     'Esegue le letture dal dispositivo dei vari settaggi solo se memorizzati altrimenti li crea
     Private Function ReadConfigMemory(Address As UInt32, NumBytes As UInt32) As Byte()
-        Dim buffer(CUInt(NumBytes) - 1) As Byte
+        Dim buffer(NumBytes - 1) As Byte
         If Not ReadRamBytes(CUShort(Address), CUShort(NumBytes), buffer) Then Throw New Exception("ReadConfigMemory error")
         Return buffer
     End Function
@@ -510,9 +504,7 @@ Public Class VP2
     End Function
 
     Public Function WriteCounter(ByRef Total As UInt32) As Boolean
-        Dim result As Boolean
-        result = WriteTotalCounter(Total)
-        Return result
+        Return WriteTotalCounter(Total)
     End Function
 #End Region
 

@@ -594,7 +594,6 @@ Public Class VP2updater
         Dim Lunghezza As Integer
         Dim Codice As Short
         Dim Ok As Boolean
-        Dim Dim1(0) As Byte
 
         If NomeFile <> "" Then
             Lunghezza = FileLen(NomeFile)
@@ -668,7 +667,6 @@ Public Class VP2updater
         Dim Codice As Short
         Dim Ok As Boolean
         Dim Connesso As Boolean = True
-        Dim Dim1(0) As Byte
         Dim BootVer, HardVer As Byte
 
         Ok = NomeFile <> ""
@@ -768,7 +766,6 @@ Public Class VP2updater
         Dim Indirizzo As Integer
         Dim IndiceStrutturaPagina As Integer = 0
         Dim Ok As Boolean = True
-        Dim Dim1(0) As Byte
         Dim Scrivere As Boolean
         Dim ByteDaScrivere1, ByteDaScrivere2 As Byte
         Dim DimensionePagina As Short = 1024
@@ -885,7 +882,6 @@ Public Class VP2updater
 
     Private Function EraseFlashSD() As Boolean
         Dim CodiceRicevuto As Byte
-        Dim ChecksumRicevuto As UShort = 0
 
         Comm1.DiscardInBuffer()
         If Not InviaByte(&H16) Then Return False 'serial port
